@@ -1,0 +1,6 @@
+Public Class SelfDestructMessage
+
+    Property ViewsLeftMessage As String
+    Property Message As String
+
+End Class
