@@ -116,7 +116,7 @@ Public Class HomeController
                 Using SQLiteCommand As New SQLiteCommand(sSQL, SQLiteConnection)
                     SQLiteCommand.Parameters.AddWithValue("UriID", Session("UriID"))
 
-                    Dim SQLiteDataReader As SQLiteDataReader = SQLiteCommand.ExecuteReader()
+                    Using SQLiteDataReader As SQLiteDataReader = SQLiteCommand.ExecuteReader()
                     If SQLiteDataReader.HasRows = True Then
                         While (SQLiteDataReader.Read())
                             If SQLiteDataReader("Passphrase").ToString <> "" Then
@@ -160,6 +160,7 @@ Public Class HomeController
 
                     SQLiteDataReader.Close()
                     SQLiteDataReader.Dispose()
+                    End Using
                 End Using
             End Using
 
