@@ -4,10 +4,10 @@ Public Class ApiTests
     Sub PostedMessageIsStoredAndItsLinkOpensIt()
         Dim id = Guid.NewGuid().ToString("N")
 
-        Assert.Equal(200, PostMessage(Url, Key, id, "Stored text", "", 1, GlobalSettings.BuildNo, False))
+        Assert.Equal(200, PostMessage(Url, Key, id, "Stored text, Grüße", "", 1, GlobalSettings.BuildNo, False))
 
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM SelfDestruct WHERE UriID = ? AND Passphrase IS NULL AND BuildNo = ?", id, GlobalSettings.BuildNo))
-        Assert.Contains("Stored text", GetPage(NewBrowser(), "/?id=" + id))
+        Assert.Contains("Stored text, Grüße", WebUtility.HtmlDecode(GetPage(NewBrowser(), "/?id=" + id)))
     End Sub
 
     <Fact>
@@ -34,8 +34,8 @@ Public Class ApiTests
             Assert.Equal(200, PostSettings(Url, Key, "Other.css", background, "True"))
             Assert.Contains("<link href=""/Content/Other.css""", GetPage(NewBrowser(), "/"))
 
-            PostMessage(Url, Key, id, "AES text", "", 1, GlobalSettings.BuildNo, True)
-            Assert.Contains("AES text", GetPage(NewBrowser(), "/?id=" + id))
+            PostMessage(Url, Key, id, "AES text, Grüße", "", 1, GlobalSettings.BuildNo, True)
+            Assert.Contains("AES text, Grüße", WebUtility.HtmlDecode(GetPage(NewBrowser(), "/?id=" + id)))
         Finally
             PostSettings(Url, Key, css, background, "False")
         End Try

@@ -63,11 +63,11 @@ Public Module Sender
     ''' <summary>
     ''' Hex of the cipher text followed by its IV. Without FIPS: Rijndael with a 256-bit block, a 32-byte IV
     ''' and UTF-8 text, as decryptStringFromBytes_AES reads it. With FIPS: AES-256 CBC PKCS7, a 16-byte IV
-    ''' and text in Encoding.Default, as AES_Decrypt decodes it.
+    ''' and text in code page 1252, the site's Encoding.Default, as AES_Decrypt decodes it.
     ''' </summary>
     Function Encrypt(text As String, key As String, fips As Boolean) As String
         Dim algorithm As SymmetricAlgorithm = If(fips, Aes.Create(), New RijndaelManaged With {.BlockSize = 256})
-        Dim plain As Byte() = If(fips, Encoding.Default, Encoding.UTF8).GetBytes(text)
+        Dim plain As Byte() = If(fips, Encoding.GetEncoding(1252), Encoding.UTF8).GetBytes(text)
 
         Using algorithm
             algorithm.KeySize = 256
