@@ -17,7 +17,6 @@ Public Class HomeController
 
         ' If we get here, we must have a valid API Key
         Dim ReturnCode As Integer = 0
-        Session("PassphraseAttempts") = 0
         Session("PassphraseVerified") = False
         Session("UriID") = Request.QueryString("id")
 
@@ -215,13 +214,14 @@ Public Class HomeController
                             If Convert.ToString(form("Passphrase")).ToLower = Passphrase.ToLower Then
                                 ' successful attempt
                                 ReturnCode = 1
-                                Session("PassphraseAttempts") = 0
+                                Session("PassphraseAttempts" + Session("UriID")) = 0
                                 Session("PassphraseVerified") = True
                             Else
                                 ' unsuccessful passphrase attempt
-                                Session("PassphraseAttempts") += 1
+                                ' counted per message, and kept when the message page is fetched again
+                                Session("PassphraseAttempts" + Session("UriID")) += 1
 
-                                Dim AttemptsLeft As Integer = GlobalSettings.FailedLoginAttempts - Session("PassphraseAttempts")
+                                Dim AttemptsLeft As Integer = GlobalSettings.FailedLoginAttempts - Session("PassphraseAttempts" + Session("UriID"))
 
                                 If AttemptsLeft = 1 Then
                                     ViewBag.ErrorMessage = "Passphrase Incorrect. 1 attempt left."

@@ -49,9 +49,12 @@ Public Class ViewerTests
         Assert.Contains("Text of " + id, PostPassphrase(browser, "OPEN SESAME").Content.ReadAsStringAsync().Result)
 
         Dim lockedID = NewMessage("Open Sesame", 3)
+        ' Fetching the message page again keeps the failed attempts counted.
         GetPage(browser, "/?id=" + lockedID)
         PostPassphrase(browser, "wrong")
+        GetPage(browser, "/?id=" + lockedID)
         PostPassphrase(browser, "wrong")
+        GetPage(browser, "/?id=" + lockedID)
         Dim lockout = PostPassphrase(browser, "wrong")
 
         Assert.Equal("/Error/Lockout", lockout.RequestMessage.RequestUri.AbsolutePath)
