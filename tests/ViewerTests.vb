@@ -77,6 +77,13 @@ Public Class ViewerTests
         Assert.Equal("/Error/BuildMismatch", mismatch.RequestMessage.RequestUri.AbsolutePath)
         Assert.Equal("/Error/GeneralError", undecryptable.RequestMessage.RequestUri.AbsolutePath)
         Assert.Contains("ViewMessage() action", File.ReadAllText(log).Substring(logLength))
+        ' Without the logs folder the error still leads to its page.
+        Directory.Move(Path.Combine(Folder, "logs"), Path.Combine(Folder, "logs.off"))
+        Try
+            Assert.Equal("/Error/GeneralError", browser.GetAsync("/?id=" + NewMessage("", 1, fips:=True)).Result.RequestMessage.RequestUri.AbsolutePath)
+        Finally
+            Directory.Move(Path.Combine(Folder, "logs.off"), Path.Combine(Folder, "logs"))
+        End Try
         Assert.Equal(200, PostSettings(Url, Key, css, image, "False"))
         For Each page In {notFound, mismatch.Content.ReadAsStringAsync().Result, undecryptable.Content.ReadAsStringAsync().Result}
             Assert.Contains("<link href=""/Content/" + css + """", page)

@@ -19,7 +19,8 @@ Public Class Common
 
         Catch ex As Exception
 
-            AddLogging("General", "An error has occurred executing the call 'WriteLogFile' - " + ex.Message + "&stacktrace=" + ex.StackTrace)
+            ' The log file itself cannot be written: report to the trace, not to this method again.
+            System.Diagnostics.Trace.WriteLine("An error has occurred executing the call 'WriteLogFile' - " + ex.Message + "&stacktrace=" + ex.StackTrace)
 
         End Try
 
