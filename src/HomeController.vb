@@ -355,6 +355,7 @@ Public Class HomeController
 
             SQLiteConnection.Open()
             SQLiteCommand.ExecuteNonQuery()
+            SQLiteCommand.Dispose()
             SQLiteConnection.Close()
         End Using
 
@@ -406,6 +407,7 @@ Public Class HomeController
 
             SQLiteConnection.Open()
             SQLiteCommand.ExecuteNonQuery()
+            SQLiteCommand.Dispose()
             SQLiteConnection.Close()
         End Using
 
