@@ -41,7 +41,7 @@ Public Class HomeController
 
     Private Function IsMessageProtected(UriID As String) As Integer
         Dim ReturnCode As Integer = 0
-        Dim sSQL As String = 0
+        Dim sSQL As String = ""
 
         Try
             Using SQLiteConnection As New SQLiteConnection("data source=" + GlobalSettings.SelfDestructFolder + "\App_Data\SelfDestruct.db")
@@ -261,7 +261,7 @@ Public Class HomeController
 
 
     Private Sub ReduceNoViewsCount(UriID As String)
-        Dim sSQL As String = 0
+        Dim sSQL As String = ""
 
         Using SQLiteConnection As New SQLiteConnection("data source=" + GlobalSettings.SelfDestructFolder + "\App_Data\SelfDestruct.db")
             sSQL = "UPDATE [SelfDestruct] SET NoViews = NoViews - 1 WHERE (UriID = ?)"
@@ -277,7 +277,7 @@ Public Class HomeController
 
 
     Private Sub DeleteSelfStructMessage(UriID As String)
-        Dim sSQL As String = 0
+        Dim sSQL As String = ""
 
         Try
             Using SQLiteConnection As New SQLiteConnection("data source=" + GlobalSettings.SelfDestructFolder + "\App_Data\SelfDestruct.db")
