@@ -102,7 +102,7 @@ Public Class HomeController
         Dim FromEmailAddress As String = ""
         Dim PassphraseRequired As Boolean = False
 
-        Dim ListOfMessages As Object = New List(Of SelfDestructMessage)
+        Dim ListOfMessages As New List(Of SelfDestructMessage)
 
         Try
             Using SQLiteConnection As New SQLiteConnection("data source=" + GlobalSettings.SelfDestructFolder + "\App_Data\SelfDestruct.db")
@@ -137,22 +137,20 @@ Public Class HomeController
                             FromEmailAddress = SQLiteDataReader("FromEmailAddress").ToString
 
 
-                            If CStr(SQLiteDataReader("NoViews").ToString) = "1" Then
+                            If SQLiteDataReader("NoViews").ToString = "1" Then
                                 ViewsLeft = " This message cannot be viewed again."
                             End If
 
-                            If CStr(SQLiteDataReader("NoViews").ToString) = "2" Then
+                            If SQLiteDataReader("NoViews").ToString = "2" Then
                                 ViewsLeft = " This message can only be viewed one more time."
                             End If
 
-                            If CStr(SQLiteDataReader("NoViews").ToString) = "3" Then
+                            If SQLiteDataReader("NoViews").ToString = "3" Then
                                 ViewsLeft = " This message can only be viewed two more times."
                             End If
 
 
-                            Dim objMessage As Object = New SelfDestructMessage With {.ViewsLeftMessage = ViewsLeft, .Message = Message}
-
-                            ListOfMessages.Add(objMessage)
+                            ListOfMessages.Add(New SelfDestructMessage With {.ViewsLeftMessage = ViewsLeft, .Message = Message})
 
                         End While
                     End If
