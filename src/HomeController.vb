@@ -360,7 +360,7 @@ Public Class HomeController
     End Sub
 
 
-    Sub SendEmail(intPasswordListID As String, intPasswordID As String, FromUserID As String, FromFirstName As String, FromSurname As String, ToEmailAddress As String, SentAt As String, ExpiresAt As String, FromEmailAddress As String)
+    Sub SendEmail(PasswordListID As String, PasswordID As String, FromUserID As String, FromFirstName As String, FromSurname As String, ToEmailAddress As String, SentAt As String, ExpiresAt As String, FromEmailAddress As String)
         Dim AdditionalBodyText As String = ""
 
         If ToEmailAddress = "" Then
@@ -369,7 +369,7 @@ Public Class HomeController
             AdditionalBodyText = ToEmailAddress + " at " + SentAt + ", expiring at " + ExpiresAt + ","
         End If
 
-        QueueEmail("Self Destruct Message Read", FromUserID, FromEmailAddress, FromFirstName, "", "", "", "", "", AdditionalBodyText, intPasswordListID, intPasswordID, FromFirstName, FromSurname)
+        QueueEmail("Self Destruct Message Read", FromUserID, FromEmailAddress, FromFirstName, "", "", "", "", "", AdditionalBodyText, PasswordListID, PasswordID, FromFirstName, FromSurname)
     End Sub
 
 
