@@ -425,7 +425,6 @@ Public Class HomeController
 
     Public Shared Function GetIPAddress() As String
         Dim ip As String
-        Dim externalIP As String = ""
         Dim forwardedFor As String = System.Web.HttpContext.Current.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
         If String.IsNullOrEmpty(forwardedFor) Then
             ip = System.Web.HttpContext.Current.Request.UserHostAddress
