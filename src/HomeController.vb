@@ -170,7 +170,7 @@ Public Class HomeController
                 SendEmail(PasswordListID, PasswordID, FromUserID, FromFirstName, FromSurname, ToEmailAddress, SentAt, ExpiresAt, FromEmailAddress)
 
                 If NoViews <= 1 Then
-                    DeleteSelfStructMessage(Session("UriID"))
+                    DeleteSelfDestructMessage(Session("UriID"))
                 Else
                     ReduceNoViewsCount(Session("UriID"))
                 End If
@@ -244,7 +244,7 @@ Public Class HomeController
 
         If ReturnCode = 2 Then
             ' Have exceeded allowed attempts
-            DeleteSelfStructMessage(Session("UriID"))
+            DeleteSelfDestructMessage(Session("UriID"))
             Return RedirectToAction("Lockout", "Error")
 
         ElseIf ReturnCode = 1 Then
@@ -274,7 +274,7 @@ Public Class HomeController
     End Sub
 
 
-    Private Sub DeleteSelfStructMessage(UriID As String)
+    Private Sub DeleteSelfDestructMessage(UriID As String)
         Dim sSQL As String = ""
 
         Try
