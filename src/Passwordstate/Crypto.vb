@@ -94,7 +94,7 @@ Public Class Crypto
     Public Shared Function AES_Decrypt(ByVal myByte As Byte()) As String
 
         Dim myDecryptedValue As String = ""
-        Dim initVectorByte As Byte()
+        Dim decryptedByte As Byte()
         Dim ivValue As String = ""
         Dim cypherText As String = ""
         Dim cypherByte As Byte()
@@ -157,8 +157,8 @@ Public Class Crypto
 
                     ' Decrypts and strips padding in one call; a wrong key or corrupt data throws
                     ' here.
-                    initVectorByte = decryptor.TransformFinalBlock(myByte, 0, myByte.Length)
-                    myDecryptedValue = System.Text.Encoding.Default.GetString(initVectorByte)
+                    decryptedByte = decryptor.TransformFinalBlock(myByte, 0, myByte.Length)
+                    myDecryptedValue = System.Text.Encoding.Default.GetString(decryptedByte)
 
                 End Using
 
