@@ -180,7 +180,7 @@ Public Class Crypto
     ''' Missing or empty inputs throw before any decryption; the whole plaintext is read back as
     ''' text.
     ''' </summary>
-    Public Shared Function decryptStringFromBytes_AES(cipherText As Byte(), Key As Byte(), IV As Byte()) As [String]
+    Public Shared Function decryptStringFromBytes_AES(cipherText As Byte(), Key As Byte(), IV As Byte()) As String
 
         If cipherText Is Nothing OrElse cipherText.Length <= 0 Then
             Throw New ArgumentNullException("cipherText")
@@ -194,7 +194,7 @@ Public Class Crypto
             Throw New ArgumentNullException("IV")
         End If
 
-        Dim decryptedText As [String] = Nothing
+        Dim decryptedText As String = Nothing
         Dim cmsDecrypt As CryptoStream = Nothing
         Dim msDecrypt As MemoryStream = Nothing
         Dim srDecrypt As StreamReader = Nothing
