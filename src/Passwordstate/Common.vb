@@ -9,7 +9,7 @@ Public Class Common
 
             ' Log files roll over daily by local date, e.g. type "General" writes to
             ' General_yyyyMMdd.log for that day.
-            Dim fileName As String = LogFileType + "_" + DateTime.Now.ToString("yyyyMMdd").ToString() + ".log"
+            Dim fileName As String = LogFileType + "_" + DateTime.Now.ToString("yyyyMMdd") + ".log"
 
             ' True opens in append mode, so each call adds to the day's file; the logs folder must
             ' already exist.
